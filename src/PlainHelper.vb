@@ -62,8 +62,8 @@ Public Class PlainHelper
     End Function
 
     ''' <summary>
-    ''' Rounds to AfterCommaDigits and writes "." as the decimal separator, for example 1.005 with
-    ''' 1 digit gives "1.0".
+    ''' Rounds to AfterCommaDigits and writes "." as the decimal separator, for example 1.236 with
+    ''' 2 digits gives "1.24".
     ''' </summary>
     Public Shared Function Double2Str(ByVal InputVal As Double, ByVal AfterCommaDigits As Integer) As String
         Return InputVal.ToString("F" & AfterCommaDigits, Globalization.CultureInfo.InvariantCulture)
