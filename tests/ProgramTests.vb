@@ -52,13 +52,14 @@ Public Class ProgramTests
                                  </values>
         Values.Save(IO.Path.Combine(Seeded, "values.xml"))
 
-        Dim Start As New ProcessStartInfo("xvfb-run", "-a mono """ & GetType(PlainHelperThreadSafe).Assembly.Location & """")
+        Dim Start As New ProcessStartInfo("xvfb-run", "-a -s -noreset mono """ & GetType(PlainHelperThreadSafe).Assembly.Location & """")
         Start.UseShellExecute = False
+        Start.RedirectStandardError = True
         Start.EnvironmentVariables("MONO_REGISTRY_PATH") = Registry
         Start.EnvironmentVariables("MONO_IOMAP") = "all"
         Using Program As Process = Process.Start(Start)
             Assert.True(Program.WaitForExit(60000), "the program did not end by itself")
-            Assert.Equal(0, Program.ExitCode)
+            Assert.True(Program.ExitCode = 0, Program.StandardError.ReadToEnd())
         End Using
         Return Registry
     End Function
