@@ -5,6 +5,7 @@
 Public Class PlainHelperThreadSafe
 
     Public Shared Function GenerateMD5_HEX(ByVal strSource As String) As String
+        On Error Resume Next
         Err.Clear()
         Return PlainHelper.GenerateMD5_HEX(strSource)
     End Function

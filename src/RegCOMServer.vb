@@ -19,10 +19,10 @@ Public Class RegCOMServer
     Private Declare Unicode Function LoadTypeLib Lib "oleaut32.dll" (ByVal szFile As String, ByRef TPpTypeLib As System.Runtime.InteropServices.ComTypes.ITypeLib) As Int32
     Private Declare Unicode Function RegisterTypeLib Lib "oleaut32.dll" (ByVal ptlib As System.Runtime.InteropServices.ComTypes.ITypeLib2, ByVal szFullPath As String, ByVal szHelpDir As String) As Int32
     Private Declare Unicode Function UnRegisterTypeLib Lib "oleaut32.dll" (ByRef LibID As Guid, ByVal nVerMajor As Int16, ByVal nVerMinor As Int16, ByVal lCID As Integer, ByVal tSysKind As System.Runtime.InteropServices.ComTypes.SYSKIND) As Int32
-    Private Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As Integer) As Integer
-    Private Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As Integer
-    Private Declare Function GetProcAddress Lib "kernel32" (ByVal hModule As Integer, ByVal lpProcName As String) As Integer
-    Private Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As Integer, ByVal hWnd As Integer, ByVal Msg As UInteger, ByVal wParam As UIntPtr, ByVal lParam As IntPtr) As Integer
+    Private Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As IntPtr) As Integer
+    Private Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As IntPtr
+    Private Declare Function GetProcAddress Lib "kernel32" (ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
+    Private Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As IntPtr, ByVal hWnd As Integer, ByVal Msg As UInteger, ByVal wParam As UIntPtr, ByVal lParam As IntPtr) As Integer
 
 
     Private Delegate Function OaEnablePerUserTLibRegistration() As Integer
@@ -113,10 +113,11 @@ Public Class RegCOMServer
         Dim bRet As Boolean
         On Error Resume Next
         Call setOAPERUSERTLIBREG(False)
-        ' The override made here stays in effect for the process after this function returns.
+        ' The override made here is removed again before each return.
         MapHKCLasses2HKCU()
 
         If My.Computer.FileSystem.FileExists(strFile) = False Then
+            Call MapHKCLasses2HKCU("null")
             Return (False)
         Else
             hr = LoadTypeLib(strFile, pTypeLib)
@@ -146,9 +147,11 @@ Public Class RegCOMServer
                     End If
                 End If
             Else
+                Call MapHKCLasses2HKCU("null")
                 Return (False)
             End If
         End If
+        Call MapHKCLasses2HKCU("null")
         Return bRet
     End Function
 
@@ -157,7 +160,7 @@ Public Class RegCOMServer
         On Error Resume Next
         Dim myDLL As String = "oleaut32.dll"
 
-        Return QuickInvoke(myDLL, "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)) = 0
+        Return Object.Equals(QuickInvoke(myDLL, "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)), 0)
     End Function
 
     ''' <summary>
@@ -167,18 +170,18 @@ Public Class RegCOMServer
     ''' </summary>
     Private Function QuickInvoke(ByVal FileName As String, ByVal MethodName As String, ByVal DelegateFunctionType As Type) As Object
         On Error Resume Next
-        Dim hProc As Integer = 0
-        Dim hlib As Integer = 0
+        Dim hProc As IntPtr = IntPtr.Zero
+        Dim hlib As IntPtr = IntPtr.Zero
         Dim fnc As [Delegate]
         Dim value As Object = Nothing
 
         hlib = LoadLibrary(FileName)
-        If hlib<>0 Then
+        If hlib<>IntPtr.Zero Then
             hProc = GetProcAddress(hlib, MethodName)
-            If hProc<>0 Then
+            If hProc<>IntPtr.Zero Then
                 ' The delegate type must match the export's signature; both declared delegates
                 ' take no arguments and return Integer.
-                fnc = System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(New IntPtr(hProc), DelegateFunctionType)
+                fnc = System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(hProc, DelegateFunctionType)
                 value = fnc.DynamicInvoke(New Object() {})
             End If
             FreeLibrary(hlib)
@@ -189,8 +192,8 @@ Public Class RegCOMServer
 
     'for regsvr32 purposes
     Public Function RegisterServer(ByRef DllServerPath As String, ByRef bRegister As Boolean, Optional ByVal RegisterGlobally As Boolean = True) As Boolean
-        Dim hLib As Integer
-        Dim DllProcAddr As Integer
+        Dim hLib As IntPtr
+        Dim DllProcAddr As IntPtr
         Dim Res As Boolean
         Dim MapPerformed As Boolean = False
         ' When RegisterGlobally is False, HKEY_CLASSES_ROOT is redirected to the current user's
@@ -208,9 +211,9 @@ Public Class RegCOMServer
             End If
 
             ' The export is called through CallWindowProc with zeroed arguments, and only a return
-            ' of 0 (S_OK) counts as success. Any other value, including a failed load or lookup
-            ' caught below, yields False.
-            If callWindowProc(DllProcAddr, 0, 0, CType(0UL, UIntPtr), CType(0, IntPtr)) = 0 Then
+            ' of 0 (S_OK) counts as success. A failed load or lookup, or any other value, yields
+            ' False.
+            If hLib <> IntPtr.Zero AndAlso DllProcAddr <> IntPtr.Zero AndAlso callWindowProc(DllProcAddr, 0, 0, CType(0UL, UIntPtr), CType(0, IntPtr)) = 0 Then
                 Res = True
             Else
                 Res = False
@@ -225,7 +228,7 @@ Public Class RegCOMServer
             End If
         Finally
             Try
-                If hLib <> 0 Then
+                If hLib <> IntPtr.Zero Then
                     Call freeLibrary(hLib)
                 End If
                 If MapPerformed = True Then
