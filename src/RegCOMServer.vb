@@ -51,22 +51,21 @@ Public Class RegCOMServer
         End If
         If LCase(HKCUSubKey) = "null" Then
             ' A zero new key restores the default mapping of HKEY_CLASSES_ROOT.
-            myRet = RegOverridePredefKey(&H80000000, 0)
+            myRet = RegOverridePredefKey(HKEY_CLASSES_ROOT, 0)
             RegCloseKey(myHandle)
-            If myRet = 0 Then
+            If myRet = ERROR_SUCCESS Then
                 bRet = True
             End If
         Else
             setOAPERUSERTLIBREG(False)
-            ' &H80000001 is HKEY_CURRENT_USER and &H3F is KEY_ALL_ACCESS, matching the constants
-            ' above. Write access is needed because this key receives every write aimed at
+            ' Write access is needed because this key receives every write aimed at
             ' HKEY_CLASSES_ROOT.
-            myRet = RegOpenKeyEx(&H80000001, HKCUSubKey, 0, &H3F, myHandle)
-            If myHandle <> 0 And myRet = 0 Then
-                myRet = RegOverridePredefKey(&H80000000, myHandle)
+            myRet = RegOpenKeyEx(HKEY_CURRENT_USER, HKCUSubKey, 0, KEY_ALL_ACCESS, myHandle)
+            If myHandle <> 0 And myRet = ERROR_SUCCESS Then
+                myRet = RegOverridePredefKey(HKEY_CLASSES_ROOT, myHandle)
                 ' The handle may be closed right after the override; the override stays in effect.
                 RegCloseKey(myHandle)
-                If myRet = 0 Then
+                If myRet = ERROR_SUCCESS Then
                     bRet = True
                 End If
             End If
@@ -158,9 +157,7 @@ Public Class RegCOMServer
     Public Function OaEnablePerUserRegistration() As Boolean
         'all HKCR calls are redirected to HKEY_CURRENT_USER\Software\Classes.
         On Error Resume Next
-        Dim myDLL As String = "oleaut32.dll"
-
-        Return Object.Equals(QuickInvoke(myDLL, "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)), 0)
+        Return Object.Equals(QuickInvoke("oleaut32.dll", "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)), 0)
     End Function
 
     ''' <summary>
@@ -213,7 +210,7 @@ Public Class RegCOMServer
             ' The export is called through CallWindowProc with zeroed arguments, and only a return
             ' of 0 (S_OK) counts as success. A failed load or lookup, or any other value, yields
             ' False.
-            If hLib <> IntPtr.Zero AndAlso DllProcAddr <> IntPtr.Zero AndAlso callWindowProc(DllProcAddr, 0, 0, CType(0UL, UIntPtr), CType(0, IntPtr)) = 0 Then
+            If hLib <> IntPtr.Zero AndAlso DllProcAddr <> IntPtr.Zero AndAlso CallWindowProc(DllProcAddr, 0, 0, UIntPtr.Zero, IntPtr.Zero) = 0 Then
                 Res = True
             Else
                 Res = False
