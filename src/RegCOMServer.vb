@@ -16,7 +16,7 @@ Public Class RegCOMServer
     Private Declare Function RegOpenKeyEx Lib "advapi32.dll" Alias "RegOpenKeyExA" (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal ulOptions As Integer, _
             ByVal samDesired As Integer, ByRef phkResult As Integer) As Integer
     Private Declare Function RegCloseKey Lib "advapi32.dll" (ByVal hKey As Integer) As Integer
-    Private Declare Unicode Function LoadTypeLib Lib "oleaut32.dll" (ByVal szFile As String, ByRef TPpTypeLib As System.Runtime.InteropServices.ComTypes.ITypeLib) As Int32
+    Private Declare Unicode Function LoadTypeLib Lib "oleaut32.dll" (ByVal szFile As String, ByRef ppTypeLib As System.Runtime.InteropServices.ComTypes.ITypeLib) As Int32
     Private Declare Unicode Function RegisterTypeLib Lib "oleaut32.dll" (ByVal ptlib As System.Runtime.InteropServices.ComTypes.ITypeLib2, ByVal szFullPath As String, ByVal szHelpDir As String) As Int32
     Private Declare Unicode Function UnRegisterTypeLib Lib "oleaut32.dll" (ByRef LibID As Guid, ByVal nVerMajor As Int16, ByVal nVerMinor As Int16, ByVal lCID As Integer, ByVal tSysKind As System.Runtime.InteropServices.ComTypes.SYSKIND) As Int32
     Private Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As IntPtr) As Integer
@@ -105,7 +105,7 @@ Public Class RegCOMServer
     End Function
 
     Private Function RegisterTLib(ByVal strFile As String, ByVal bRegister As Boolean) As Boolean
-        Dim pTypeInfo As IntPtr
+        Dim pLibAttr As IntPtr
         Dim tLibAttr As System.Runtime.InteropServices.ComTypes.TYPELIBATTR
         Dim hr As Integer
         Dim pTypeLib As System.Runtime.InteropServices.ComTypes.ITypeLib2 = Nothing
@@ -132,13 +132,13 @@ Public Class RegCOMServer
                 Else
                     ' The GUID, version, LCID and platform are read from the file itself, so
                     ' unregistering removes the entries for exactly that library.
-                    pTypeLib.GetLibAttr(pTypeInfo)
-                    tLibAttr = System.Runtime.InteropServices.Marshal.PtrToStructure(pTypeInfo, GetType(System.Runtime.InteropServices.ComTypes.TYPELIBATTR))
+                    pTypeLib.GetLibAttr(pLibAttr)
+                    tLibAttr = System.Runtime.InteropServices.Marshal.PtrToStructure(pLibAttr, GetType(System.Runtime.InteropServices.ComTypes.TYPELIBATTR))
                     hr = UnRegisterTypeLib(tLibAttr.guid, tLibAttr.wMajorVerNum, tLibAttr.wMinorVerNum, tLibAttr.lcid, tLibAttr.syskind)
                     tLibAttr = Nothing
                     ' The attribute block belongs to the type library and is handed back with
                     ' ReleaseTLibAttr; the structure copied above stays usable.
-                    pTypeLib.ReleaseTLibAttr(pTypeInfo)
+                    pTypeLib.ReleaseTLibAttr(pLibAttr)
                     If hr = 0 Then
                         bRet = True
                     Else
@@ -202,9 +202,9 @@ Public Class RegCOMServer
         Try
             hLib = LoadLibrary(DllServerPath)
             If bRegister Then
-                DllProcAddr = getProcAddress(hLib, "DllRegisterServer")
+                DllProcAddr = GetProcAddress(hLib, "DllRegisterServer")
             Else
-                DllProcAddr = getProcAddress(hLib, "DllUnregisterServer")
+                DllProcAddr = GetProcAddress(hLib, "DllUnregisterServer")
             End If
 
             ' The export is called through CallWindowProc with zeroed arguments, and only a return
@@ -226,7 +226,7 @@ Public Class RegCOMServer
         Finally
             Try
                 If hLib <> IntPtr.Zero Then
-                    Call freeLibrary(hLib)
+                    Call FreeLibrary(hLib)
                 End If
                 If MapPerformed = True Then
                     MapPerformed = False
